@@ -156,7 +156,7 @@ Public NotInheritable Class PdfLetterExport
                 document.Save(temporaryPath)
             End Using
 
-            File.Move(temporaryPath, filePath, True)
+            If File.Exists(filePath) Then File.Replace(temporaryPath, filePath, Nothing) Else File.Move(temporaryPath, filePath)
         Finally
             ' After a successful move the temporary file is gone, so this only removes leftovers
             ' from a failed save or move.

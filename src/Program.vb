@@ -1,7 +1,6 @@
 Friend Module Program
     <STAThread>
     Public Sub Main()
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 

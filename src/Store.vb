@@ -341,11 +341,11 @@ Public NotInheritable Class Store
                     For Each entryFile In Directory.GetFiles(attachmentsRoot, "*", SearchOption.AllDirectories)
                         ' Entry names mirror the stored relative paths under a Data prefix, with
                         ' forward slashes as ZIP entry names expect.
-                        zip.CreateEntryFromFile(entryFile, Path.Combine("Data", "Attachments", Path.GetRelativePath(attachmentsRoot, entryFile)).Replace("\", "/"), CompressionLevel.Optimal)
+                        zip.CreateEntryFromFile(entryFile, Path.Combine("Data", "Attachments", entryFile.Substring(attachmentsRoot.Length + 1)).Replace("\", "/"), CompressionLevel.Optimal)
                     Next
                 End If
             End Using
-            File.Move(temporary, target, True)
+            If File.Exists(target) Then File.Replace(temporary, target, Nothing) Else File.Move(temporary, target)
         Finally
             ' After a successful move the temporary name no longer exists. After a failure, both
             ' the snapshot and the partial archive are removed.

@@ -77,7 +77,7 @@ Public NotInheritable Class WordExport
                     End Using
                 End Using
             End Using
-            File.Move(temporary, filePath, True)
+            If File.Exists(filePath) Then File.Replace(temporary, filePath, Nothing) Else File.Move(temporary, filePath)
         Finally
             If File.Exists(temporary) Then File.Delete(temporary)
         End Try
@@ -90,7 +90,7 @@ Public NotInheritable Class WordExport
         ' element. A marker split across runs or placed inside a table is not found. The whole
         ' paragraph, including any other text in it, is replaced.
         Dim placeholder As XElement = body.Elements(wordNs + "p").
-            FirstOrDefault(Function(p) p.Descendants(wordNs + "t").Any(Function(t) t.Value.Contains("[[RMP_CONTENT]]", StringComparison.Ordinal)))
+            FirstOrDefault(Function(p) p.Descendants(wordNs + "t").Any(Function(t) t.Value.IndexOf("[[RMP_CONTENT]]", StringComparison.Ordinal) >= 0))
         If placeholder Is Nothing Then Throw New InvalidDataException("Modèle Word non valide : emplacement du courrier introuvable.")
         ' CRLF is folded before lone CR so that a Windows line break does not become two.
         Dim normalized As String = plainText.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
@@ -125,10 +125,10 @@ Public NotInheritable Class WordExport
         If Regex.IsMatch(line, "^[1-9][0-9]*\.\s+") Then Return "RMPSection"
         If line.Equals("Madame, Monsieur,", StringComparison.OrdinalIgnoreCase) OrElse line.Equals("Dear Sir or Madam,", StringComparison.OrdinalIgnoreCase) Then Return "RMPSalutation"
         If line.StartsWith("- ", StringComparison.Ordinal) Then Return "RMPBullet"
-        If line.Contains("[Non renseigné", StringComparison.OrdinalIgnoreCase) OrElse line.Contains("[Not recorded", StringComparison.OrdinalIgnoreCase) OrElse
+        If line.IndexOf("[Non renseigné", StringComparison.OrdinalIgnoreCase) >= 0 OrElse line.IndexOf("[Not recorded", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
            line.StartsWith("[Nom et coordonnées", StringComparison.OrdinalIgnoreCase) OrElse line.StartsWith("[Name and contact", StringComparison.OrdinalIgnoreCase) OrElse
            (line.StartsWith("[", StringComparison.Ordinal) AndAlso
-            (line.Contains("compléter", StringComparison.OrdinalIgnoreCase) OrElse line.Contains("to complete", StringComparison.OrdinalIgnoreCase))) Then Return "RMPPlaceholder"
+            (line.IndexOf("compléter", StringComparison.OrdinalIgnoreCase) >= 0 OrElse line.IndexOf("to complete", StringComparison.OrdinalIgnoreCase) >= 0)) Then Return "RMPPlaceholder"
         If line.EndsWith(":", StringComparison.Ordinal) Then Return "RMPLabel"
         If line.StartsWith("Avec mes salutations", StringComparison.OrdinalIgnoreCase) OrElse line.StartsWith("Yours faithfully", StringComparison.OrdinalIgnoreCase) Then Return "RMPClosing"
         Return "RMPBody"
