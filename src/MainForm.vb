@@ -5,6 +5,25 @@
 Public Class MainForm
     Inherits Form
 
+    ' Case status codes as stored, and how each reads in French and English.
+    Private Shared ReadOnly statusCodes As String() = {"new", "in_progress", "waiting", "closed"}
+    Private Shared ReadOnly statusFr As String() = {"Nouveau", "En cours", "En attente", "Clos"}
+    Private Shared ReadOnly statusEn As String() = {"New", "In progress", "Waiting", "Closed"}
+    ' Each CaseFacts property with its French and English label.
+    Private Shared ReadOnly factFields As String()() = {
+        New String() {"IncidentWhen", "Date et heure de l'incident", "Date and time of the incident"},
+        New String() {"IncidentWhere", "Lieu", "Place"},
+        New String() {"Description", "Description", "Description"},
+        New String() {"Consequences", "Conséquences", "Consequences"},
+        New String() {"ActionsTaken", "Actions entreprises", "Actions taken"},
+        New String() {"ContactHistory", "Historique des échanges", "Contact history"},
+        New String() {"RequestDetails", "Demande", "Request"},
+        New String() {"SenderName", "Nom de l'expéditeur", "Sender's name"},
+        New String() {"SenderContact", "Coordonnées de l'expéditeur", "Sender's contact details"},
+        New String() {"RecipientName", "Destinataire", "Recipient"},
+        New String() {"LetterReference", "Référence", "Reference"}}
+    Private Shared ReadOnly multilineFacts As String() = {"Description", "Consequences", "ActionsTaken", "ContactHistory", "RequestDetails"}
+
     Private ReadOnly store As Store
     Private ReadOnly categories As List(Of CategoryItem)
     Private ReadOnly scenarios As List(Of ScenarioItem)
@@ -12,12 +31,24 @@ Public Class MainForm
     ' Every control whose text follows the language, with its French and English texts.
     Private ReadOnly texts As New Dictionary(Of Control, String())
 
-    Private ReadOnly btnLanguage As Button
     Private ReadOnly tabs As New TabControl With {.Dock = DockStyle.Fill}
     Private ReadOnly lstCategories As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
     Private ReadOnly lstScenarios As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
     Private ReadOnly txtScenario As New TextBox With {.Dock = DockStyle.Fill, .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical}
     Private shownScenarios As New List(Of ScenarioItem)
+
+    Private ReadOnly casesPage As TabPage
+    Private ReadOnly lstCases As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
+    Private casePanel As TableLayoutPanel
+    Private ReadOnly txtTitle As New TextBox
+    Private ReadOnly cboStatus As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Private ReadOnly dtpDue As New DateTimePicker With {.Format = DateTimePickerFormat.Custom, .CustomFormat = "yyyy-MM-dd", .ShowCheckBox = True, .Width = 160}
+    Private ReadOnly lblUpdated As New Label With {.AutoSize = True, .Margin = New Padding(12, 9, 3, 3)}
+    Private ReadOnly txtNotes As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Vertical}
+    Private ReadOnly lstSteps As New CheckedListBox With {.CheckOnClick = True, .IntegralHeight = False}
+    Private ReadOnly factBoxes As New Dictionary(Of String, TextBox)
+    Private ReadOnly lstFiles As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
+    Private shownFiles As New List(Of AttachmentRecord)
 
     Public Sub New()
         ' A missing catalogue or an unwritable data folder throws here, before the window opens.
@@ -28,30 +59,19 @@ Public Class MainForm
 
         Size = New Size(1100, 720)
         StartPosition = FormStartPosition.CenterScreen
-        Dim top As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True, .Padding = New Padding(4)}
-        btnLanguage = Btn("English", "Français", AddressOf SwitchLanguage)
-        top.Controls.Add(btnLanguage)
-
-        Dim catalogue As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 3, .RowCount = 2}
-        catalogue.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 22))
-        catalogue.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 30))
-        catalogue.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 48))
-        catalogue.RowStyles.Add(New RowStyle(SizeType.AutoSize))
-        catalogue.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
-        catalogue.Controls.Add(Lbl("Catégories", "Categories"), 0, 0)
-        catalogue.Controls.Add(Lbl("Scénarios", "Scenarios"), 1, 0)
-        catalogue.Controls.Add(Lbl("Que faire", "What to do"), 2, 0)
-        catalogue.Controls.Add(lstCategories, 0, 1)
-        catalogue.Controls.Add(lstScenarios, 1, 1)
-        catalogue.Controls.Add(txtScenario, 2, 1)
-        AddHandler lstCategories.SelectedIndexChanged, Sub() ShowCategory()
-        AddHandler lstScenarios.SelectedIndexChanged, Sub() ShowScenario()
-        tabs.TabPages.Add(Page("Catalogue", "Catalogue", catalogue))
-
+        Dim top = Buttons(Btn("English", "Français", AddressOf SwitchLanguage))
+        top.Dock = DockStyle.Top
+        tabs.TabPages.Add(Page("Catalogue", "Catalogue", BuildCatalogue()))
+        casesPage = Page("Dossiers", "Cases", BuildCases())
+        tabs.TabPages.Add(casesPage)
         Controls.Add(tabs)
         Controls.Add(top)
         AddHandler FormClosed, Sub() store.Dispose()
-        ApplyLanguage()
+        ' The lists are filled once the window is laid out, so that each shows its first item.
+        AddHandler Load, Sub()
+                             ApplyLanguage()
+                             LoadCases(0)
+                         End Sub
     End Sub
 
     Private Function Tr(fr As String, en As String) As String
@@ -73,11 +93,69 @@ Public Class MainForm
         Return b
     End Function
 
+    Private Function Buttons(ParamArray items As Control()) As FlowLayoutPanel
+        Dim row As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True}
+        row.Controls.AddRange(items)
+        Return row
+    End Function
+
+    ''' <summary>
+    ''' A panel where the main control takes the room that the row below it leaves.
+    ''' </summary>
+    Private Function Stack(main As Control, below As Control) As TableLayoutPanel
+        Dim t As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 1, .RowCount = 2}
+        t.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        t.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+        t.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+        main.Dock = DockStyle.Fill
+        t.Controls.Add(main, 0, 0)
+        t.Controls.Add(below, 0, 1)
+        Return t
+    End Function
+
     Private Function Page(fr As String, en As String, content As Control) As TabPage
         Dim p = Localized(New TabPage With {.Padding = New Padding(6)}, fr, en)
         p.Controls.Add(content)
         Return p
     End Function
+
+    ''' <summary>
+    ''' A two-column table of labelled fields, filled with AddRow.
+    ''' </summary>
+    Private Function Fields() As TableLayoutPanel
+        Dim t As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .AutoScroll = True}
+        t.ColumnStyles.Add(New ColumnStyle(SizeType.AutoSize))
+        t.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
+        Return t
+    End Function
+
+    ''' <summary>
+    ''' Adds a labelled field on a row of its own, of the given height, else of the field's own
+    ''' height, or sharing the room left when it grows.
+    ''' </summary>
+    Private Sub AddRow(t As TableLayoutPanel, fr As String, en As String, field As Control, Optional height As Single = 0, Optional grows As Boolean = False)
+        If TypeOf field IsNot DateTimePicker Then field.Dock = DockStyle.Fill
+        t.RowStyles.Add(If(grows, New RowStyle(SizeType.Percent, 100), If(height > 0, New RowStyle(SizeType.Absolute, height), New RowStyle(SizeType.AutoSize))))
+        t.Controls.Add(Lbl(fr, en), 0, t.RowCount)
+        t.Controls.Add(field, 1, t.RowCount)
+        t.RowCount += 1
+    End Sub
+
+    Private Function Confirm(fr As String, en As String) As Boolean
+        Return MessageBox.Show(Me, Tr(fr, en), Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes
+    End Function
+
+    ''' <summary>
+    ''' Runs an action whose failure (a file in use, a missing program) is shown as a message, and
+    ''' the program goes on.
+    ''' </summary>
+    Private Sub Attempt(action As Action)
+        Try
+            action()
+        Catch ex As Exception
+            MessageBox.Show(Me, ex.Message, Tr("Erreur", "Error"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+        End Try
+    End Sub
 
     Private Sub SwitchLanguage()
         lang = If(lang = "en", "fr", "en")
@@ -87,7 +165,7 @@ Public Class MainForm
 
     ''' <summary>
     ''' Sets every text of the window in the current language and fills the lists again, keeping
-    ''' what is selected.
+    ''' what is selected and what is being edited.
     ''' </summary>
     Private Sub ApplyLanguage()
         Text = Tr("Réflexe Maison Pro", "Reflexe Maison Pro")
@@ -100,7 +178,35 @@ Public Class MainForm
             lstCategories.Items.Add(c.Title(lang))
         Next
         lstCategories.SelectedIndex = Math.Max(0, category)
+        Dim status = cboStatus.SelectedIndex
+        cboStatus.Items.Clear()
+        cboStatus.Items.AddRange(If(lang = "en", statusEn, statusFr))
+        cboStatus.SelectedIndex = Math.Max(0, status)
+        ShowSteps(CheckedOnScreen())
+        ShowUpdated()
     End Sub
+
+    ' ---- Catalogue ----
+
+    Private Function BuildCatalogue() As Control
+        Dim catalogue As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 3, .RowCount = 3}
+        catalogue.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 22))
+        catalogue.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 30))
+        catalogue.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 48))
+        catalogue.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+        catalogue.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
+        catalogue.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+        catalogue.Controls.Add(Lbl("Catégories", "Categories"), 0, 0)
+        catalogue.Controls.Add(Lbl("Scénarios", "Scenarios"), 1, 0)
+        catalogue.Controls.Add(Lbl("Que faire", "What to do"), 2, 0)
+        catalogue.Controls.Add(lstCategories, 0, 1)
+        catalogue.Controls.Add(lstScenarios, 1, 1)
+        catalogue.Controls.Add(txtScenario, 2, 1)
+        catalogue.Controls.Add(Btn("Ouvrir un dossier pour ce scénario", "Open a case for this scenario", AddressOf OpenCase), 2, 2)
+        AddHandler lstCategories.SelectedIndexChanged, Sub() ShowCategory()
+        AddHandler lstScenarios.SelectedIndexChanged, Sub() ShowScenario()
+        Return catalogue
+    End Function
 
     Private Sub ShowCategory()
         If lstCategories.SelectedIndex < 0 Then Return
@@ -139,4 +245,177 @@ Public Class MainForm
             Case Else : Return code
         End Select
     End Function
+
+    ' ---- Cases ----
+
+    Private Function BuildCases() As Control
+        Dim follow = Fields()
+        AddRow(follow, "Titre", "Title", txtTitle)
+        AddRow(follow, "Statut", "Status", cboStatus)
+        AddRow(follow, "Échéance", "Due date", dtpDue)
+        AddRow(follow, "Notes", "Notes", txtNotes, 110)
+        AddRow(follow, "Étapes réalisées", "Steps done", lstSteps, grows:=True)
+        Dim facts = Fields()
+        For Each f In factFields
+            Dim box As New TextBox With {.Multiline = multilineFacts.Contains(f(0)), .ScrollBars = ScrollBars.Vertical}
+            factBoxes(f(0)) = box
+            AddRow(facts, f(1), f(2), box, If(box.Multiline, 64, 0))
+        Next
+        Dim files = Stack(lstFiles, Buttons(Btn("Ajouter…", "Add…", AddressOf AddFile), Btn("Ouvrir", "Open", AddressOf OpenFile),
+                                            Btn("Retirer", "Remove", AddressOf RemoveFile)))
+        Dim caseTabs As New TabControl With {.Dock = DockStyle.Fill}
+        caseTabs.TabPages.Add(Page("Suivi", "Follow-up", follow))
+        caseTabs.TabPages.Add(Page("Faits", "Facts", facts))
+        caseTabs.TabPages.Add(Page("Fichiers", "Files", files))
+        casePanel = Stack(caseTabs, Buttons(Btn("Enregistrer", "Save", AddressOf SaveCase),
+                                            Btn("Supprimer le dossier", "Delete the case", AddressOf DeleteCase), lblUpdated))
+
+        Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2}
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 28))
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 72))
+        layout.Controls.Add(lstCases, 0, 0)
+        layout.Controls.Add(casePanel, 1, 0)
+        AddHandler lstCases.SelectedIndexChanged, Sub() ShowCase()
+        Return layout
+    End Function
+
+    Private Function SelectedCase() As CaseRecord
+        Return TryCast(lstCases.SelectedItem, CaseRecord)
+    End Function
+
+    Private Function ScenarioOf(item As CaseRecord) As ScenarioItem
+        Return scenarios.FirstOrDefault(Function(s) s.Id = item.ScenarioId)
+    End Function
+
+    Private Sub OpenCase()
+        Dim s = SelectedScenario()
+        If s Is Nothing Then Return
+        Dim item As New CaseRecord With {.ScenarioId = s.Id, .Title = s.Title(lang), .Status = "new"}
+        store.SaveCase(item)
+        LoadCases(item.Id)
+        tabs.SelectedTab = casesPage
+    End Sub
+
+    ''' <summary>
+    ''' Reads the case list again, newest first, and chooses the case of the given id, else the
+    ''' first one.
+    ''' </summary>
+    Private Sub LoadCases(selectId As Long)
+        lstCases.Items.Clear()
+        Dim all = store.Cases()
+        lstCases.Items.AddRange(all.ToArray())
+        If all.Count > 0 Then lstCases.SelectedIndex = Math.Max(0, all.FindIndex(Function(c) c.Id = selectId)) Else ShowCase()
+    End Sub
+
+    Private Sub ShowCase()
+        Dim item = SelectedCase()
+        casePanel.Enabled = item IsNot Nothing
+        If item Is Nothing Then item = New CaseRecord()
+        txtTitle.Text = item.Title
+        cboStatus.SelectedIndex = Math.Max(0, Array.IndexOf(statusCodes, item.Status))
+        Dim due As DateTime
+        Dim hasDue = DateTime.TryParseExact(item.DueOn, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, due)
+        If hasDue Then dtpDue.Value = due
+        dtpDue.Checked = hasDue
+        txtNotes.Text = item.Notes
+        ShowSteps(item.CheckedSteps())
+        ShowUpdated()
+        Dim facts = store.Facts(item.Id)
+        For Each pair In factBoxes
+            pair.Value.Text = CStr(GetType(CaseFacts).GetProperty(pair.Key).GetValue(facts))
+        Next
+        ShowFiles()
+    End Sub
+
+    ''' <summary>
+    ''' Lists the steps of the chosen case's scenario in the window's language, ticking those given.
+    ''' </summary>
+    Private Sub ShowSteps(ticked As List(Of Integer))
+        lstSteps.Items.Clear()
+        Dim item = SelectedCase()
+        Dim s = If(item Is Nothing, Nothing, ScenarioOf(item))
+        If s Is Nothing Then Return
+        For Each stepText In s.Steps(lang)
+            lstSteps.Items.Add(stepText, ticked.Contains(lstSteps.Items.Count))
+        Next
+    End Sub
+
+    Private Function CheckedOnScreen() As List(Of Integer)
+        Return lstSteps.CheckedIndices.Cast(Of Integer)().ToList()
+    End Function
+
+    Private Sub ShowUpdated()
+        Dim item = SelectedCase()
+        lblUpdated.Text = If(item Is Nothing, "", Tr($"Créé le {item.CreatedAt}, modifié le {item.UpdatedAt}", $"Created {item.CreatedAt}, updated {item.UpdatedAt}"))
+    End Sub
+
+    ''' <summary>
+    ''' The chosen case as the screen shows it, unsaved edits included.
+    ''' </summary>
+    Private Function CaseOnScreen() As CaseRecord
+        Dim item = SelectedCase()
+        Return New CaseRecord With {
+            .Id = item.Id, .ScenarioId = item.ScenarioId, .CreatedAt = item.CreatedAt, .UpdatedAt = item.UpdatedAt,
+            .Title = txtTitle.Text, .Status = statusCodes(cboStatus.SelectedIndex), .Notes = txtNotes.Text,
+            .DueOn = If(dtpDue.Checked, dtpDue.Value.ToString("yyyy-MM-dd"), ""),
+            .ActionsJson = System.Text.Json.JsonSerializer.Serialize(CheckedOnScreen())}
+    End Function
+
+    Private Function FactsOnScreen() As CaseFacts
+        Dim facts As New CaseFacts()
+        For Each pair In factBoxes
+            GetType(CaseFacts).GetProperty(pair.Key).SetValue(facts, pair.Value.Text)
+        Next
+        Return facts
+    End Function
+
+    Private Sub SaveCase()
+        Dim item = CaseOnScreen()
+        store.SaveCase(item)
+        store.SaveFacts(item.Id, FactsOnScreen())
+        LoadCases(item.Id)
+    End Sub
+
+    Private Sub DeleteCase()
+        If Not Confirm("Supprimer ce dossier, ses faits, ses courriers et ses fichiers ?", "Delete this case with its facts, letters and files?") Then Return
+        store.DeleteCase(SelectedCase().Id)
+        LoadCases(0)
+    End Sub
+
+    Private Sub ShowFiles()
+        Dim item = SelectedCase()
+        shownFiles = If(item Is Nothing, New List(Of AttachmentRecord), store.Attachments(item.Id))
+        lstFiles.Items.Clear()
+        For Each a In shownFiles
+            lstFiles.Items.Add($"{a.OriginalName}    {a.AddedAt}")
+        Next
+    End Sub
+
+    Private Function SelectedFile() As AttachmentRecord
+        Return If(lstFiles.SelectedIndex < 0, Nothing, shownFiles(lstFiles.SelectedIndex))
+    End Function
+
+    Private Sub AddFile()
+        Using dialog As New OpenFileDialog With {.Title = Tr("Joindre un fichier", "Attach a file")}
+            If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
+            Attempt(Sub() store.AddAttachment(SelectedCase().Id, dialog.FileName))
+        End Using
+        ShowFiles()
+    End Sub
+
+    Private Sub OpenFile()
+        Dim a = SelectedFile()
+        If a Is Nothing Then Return
+        Dim path = store.AttachmentPath(a)
+        ' Mono's shell execute fails on a document that is not executable, so on Linux the file
+        ' goes to xdg-open, which opens it with the desktop's default program.
+        Attempt(Sub() If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", $"""{path}""") Else Process.Start(path))
+    End Sub
+
+    Private Sub RemoveFile()
+        Dim a = SelectedFile()
+        If a Is Nothing OrElse Not Confirm("Retirer ce fichier du dossier ?", "Remove this file from the case?") Then Return
+        store.RemoveAttachment(a)
+        ShowFiles()
+    End Sub
 End Class
