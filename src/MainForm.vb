@@ -49,6 +49,9 @@ Public Class MainForm
     Private ReadOnly factBoxes As New Dictionary(Of String, TextBox)
     Private ReadOnly lstFiles As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
     Private shownFiles As New List(Of AttachmentRecord)
+    Private ReadOnly cboLetterLanguage As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Private ReadOnly cboKind As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Private ReadOnly txtLetter As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Vertical, .AcceptsReturn = True}
 
     Public Sub New()
         ' A missing catalogue or an unwritable data folder throws here, before the window opens.
@@ -153,7 +156,8 @@ Public Class MainForm
         Try
             action()
         Catch ex As Exception
-            MessageBox.Show(Me, ex.Message, Tr("Erreur", "Error"), MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBox.Show(Me, Tr("L'opération a échoué :", "The operation failed:") & Environment.NewLine & ex.Message,
+                            Tr("Erreur", "Error"), MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -184,6 +188,12 @@ Public Class MainForm
         cboStatus.SelectedIndex = Math.Max(0, status)
         ShowSteps(CheckedOnScreen())
         ShowUpdated()
+        Dim kind = cboKind.SelectedIndex
+        cboKind.Items.Clear()
+        cboKind.Items.AddRange(LetterBuilder.Kinds(lang))
+        cboKind.SelectedIndex = Math.Max(0, kind)
+        ' A switch of the window's language brings the letter to it too.
+        cboLetterLanguage.SelectedIndex = If(lang = "en", 1, 0)
     End Sub
 
     ' ---- Catalogue ----
@@ -267,6 +277,20 @@ Public Class MainForm
         caseTabs.TabPages.Add(Page("Suivi", "Follow-up", follow))
         caseTabs.TabPages.Add(Page("Faits", "Facts", facts))
         caseTabs.TabPages.Add(Page("Fichiers", "Files", files))
+        cboLetterLanguage.Items.AddRange({"Français", "English"})
+        Dim letter = Fields()
+        AddRow(letter, "Langue du courrier", "Letter language", cboLetterLanguage)
+        AddRow(letter, "Type de courrier", "Letter kind", cboKind)
+        AddRow(letter, "Courrier", "Letter", txtLetter, grows:=True)
+        caseTabs.TabPages.Add(Page("Courrier", "Letter", Stack(letter, Buttons(
+            Btn("Enregistrer le brouillon", "Save draft", AddressOf SaveDraft),
+            Btn("Réécrire depuis les faits", "Rewrite from the facts", AddressOf RewriteLetter),
+            Btn("Exporter en Word…", "Export to Word…", Sub() ExportLetter("docx", "Document Word", "Word document", AddressOf WordExport.Save)),
+            Btn("Exporter en PDF…", "Export to PDF…", Sub() ExportLetter("pdf", "Document PDF", "PDF document", AddressOf PdfLetterExport.Save)),
+            Btn("Aperçu avant impression", "Print preview", Sub() Attempt(Sub() LetterPrint.ShowPreview(Me, txtLetter.Text, LetterLanguage()))),
+            Btn("Imprimer…", "Print…", Sub() Attempt(Sub() LetterPrint.Print(Me, txtLetter.Text, LetterLanguage())))))))
+        AddHandler cboLetterLanguage.SelectedIndexChanged, Sub() ShowLetter()
+        AddHandler cboKind.SelectedIndexChanged, Sub() ShowLetter()
         casePanel = Stack(caseTabs, Buttons(Btn("Enregistrer", "Save", AddressOf SaveCase),
                                             Btn("Supprimer le dossier", "Delete the case", AddressOf DeleteCase), lblUpdated))
 
@@ -325,6 +349,7 @@ Public Class MainForm
             pair.Value.Text = CStr(GetType(CaseFacts).GetProperty(pair.Key).GetValue(facts))
         Next
         ShowFiles()
+        ShowLetter()
     End Sub
 
     ''' <summary>
@@ -417,5 +442,41 @@ Public Class MainForm
         If a Is Nothing OrElse Not Confirm("Retirer ce fichier du dossier ?", "Remove this file from the case?") Then Return
         store.RemoveAttachment(a)
         ShowFiles()
+    End Sub
+
+    ' ---- Letter ----
+
+    Private Function LetterLanguage() As String
+        Return If(cboLetterLanguage.SelectedIndex = 1, "en", "fr")
+    End Function
+
+    ''' <summary>
+    ''' Shows the saved draft of the chosen case, language and kind, else the letter written afresh
+    ''' from the case and facts on screen.
+    ''' </summary>
+    Private Sub ShowLetter()
+        Dim item = SelectedCase()
+        If item Is Nothing OrElse cboKind.SelectedIndex < 0 OrElse cboStatus.SelectedIndex < 0 Then
+            txtLetter.Clear()
+            Return
+        End If
+        txtLetter.Text = If(store.LetterDraft(item.Id, LetterLanguage(), cboKind.SelectedIndex),
+                            LetterBuilder.Build(CaseOnScreen(), ScenarioOf(item), FactsOnScreen(), LetterLanguage(), cboKind.SelectedIndex))
+    End Sub
+
+    Private Sub SaveDraft()
+        store.SaveLetterDraft(SelectedCase().Id, LetterLanguage(), cboKind.SelectedIndex, txtLetter.Text)
+    End Sub
+
+    Private Sub RewriteLetter()
+        store.DeleteLetterDraft(SelectedCase().Id, LetterLanguage(), cboKind.SelectedIndex)
+        ShowLetter()
+    End Sub
+
+    Private Sub ExportLetter(extension As String, kindFr As String, kindEn As String, save As Action(Of String, String, String))
+        Using dialog As New SaveFileDialog With {.DefaultExt = extension, .Filter = $"{Tr(kindFr, kindEn)} (*.{extension})|*.{extension}",
+                                                 .FileName = $"{Tr("Courrier", "Letter")}_{SelectedCase().Id}.{extension}"}
+            If dialog.ShowDialog(Me) = DialogResult.OK Then Attempt(Sub() save(dialog.FileName, txtLetter.Text, LetterLanguage()))
+        End Using
     End Sub
 End Class

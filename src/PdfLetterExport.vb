@@ -12,6 +12,14 @@ Public NotInheritable Class PdfLetterExport
     Private Sub New()
     End Sub
 
+    ''' <summary>
+    ''' Where the platform has no "Segoe UI" (Linux, Mono), PDFsharp falls back to its own failsafe
+    ''' fonts; Windows keeps its real font.
+    ''' </summary>
+    Shared Sub New()
+        PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
+    End Sub
+
     Public Shared Sub Save(filePath As String, visibleLetter As String, Optional language As String = "fr")
         If String.IsNullOrWhiteSpace(filePath) Then Throw New ArgumentException("Un chemin de sortie est obligatoire.", NameOf(filePath))
         If String.IsNullOrWhiteSpace(visibleLetter) Then Throw New ArgumentException("Le courrier est vide.", NameOf(visibleLetter))
