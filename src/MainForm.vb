@@ -53,6 +53,16 @@ Public Class MainForm
     Private ReadOnly cboKind As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
     Private ReadOnly txtLetter As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Vertical, .AcceptsReturn = True}
 
+    Private ReadOnly lstContacts As New ListBox With {.Dock = DockStyle.Fill, .IntegralHeight = False}
+    Private ReadOnly txtContactName As New TextBox
+    Private ReadOnly txtContactRole As New TextBox
+    Private ReadOnly txtContactPhone As New TextBox
+    Private ReadOnly txtContactEmail As New TextBox
+    Private ReadOnly txtContactNotes As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Vertical}
+    Private shownContacts As New List(Of ContactRecord)
+    ' The id of the contact in the fields, 0 for a new one.
+    Private editedContactId As Long
+
     Public Sub New()
         ' A missing catalogue or an unwritable data folder throws here, before the window opens.
         store = New Store()
@@ -62,11 +72,12 @@ Public Class MainForm
 
         Size = New Size(1100, 720)
         StartPosition = FormStartPosition.CenterScreen
-        Dim top = Buttons(Btn("English", "Français", AddressOf SwitchLanguage))
+        Dim top = Buttons(Btn("English", "Français", AddressOf SwitchLanguage), Btn("Sauvegarder les données…", "Back up the data…", AddressOf Backup))
         top.Dock = DockStyle.Top
         tabs.TabPages.Add(Page("Catalogue", "Catalogue", BuildCatalogue()))
         casesPage = Page("Dossiers", "Cases", BuildCases())
         tabs.TabPages.Add(casesPage)
+        tabs.TabPages.Add(Page("Contacts", "Contacts", BuildContacts()))
         Controls.Add(tabs)
         Controls.Add(top)
         AddHandler FormClosed, Sub() store.Dispose()
@@ -74,6 +85,7 @@ Public Class MainForm
         AddHandler Load, Sub()
                              ApplyLanguage()
                              LoadCases(0)
+                             LoadContacts(0)
                          End Sub
     End Sub
 
@@ -477,6 +489,84 @@ Public Class MainForm
         Using dialog As New SaveFileDialog With {.DefaultExt = extension, .Filter = $"{Tr(kindFr, kindEn)} (*.{extension})|*.{extension}",
                                                  .FileName = $"{Tr("Courrier", "Letter")}_{SelectedCase().Id}.{extension}"}
             If dialog.ShowDialog(Me) = DialogResult.OK Then Attempt(Sub() save(dialog.FileName, txtLetter.Text, LetterLanguage()))
+        End Using
+    End Sub
+
+    ' ---- Contacts ----
+
+    Private Function BuildContacts() As Control
+        Dim details = Fields()
+        AddRow(details, "Nom", "Name", txtContactName)
+        AddRow(details, "Rôle", "Role", txtContactRole)
+        AddRow(details, "Téléphone", "Phone", txtContactPhone)
+        AddRow(details, "Courriel", "Email", txtContactEmail)
+        AddRow(details, "Notes", "Notes", txtContactNotes, grows:=True)
+        Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2}
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 28))
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 72))
+        layout.Controls.Add(lstContacts, 0, 0)
+        layout.Controls.Add(Stack(details, Buttons(Btn("Nouveau", "New", AddressOf NewContact),
+                                                  Btn("Enregistrer", "Save", AddressOf SaveContact),
+                                                  Btn("Supprimer", "Delete", AddressOf DeleteContact))), 1, 0)
+        AddHandler lstContacts.SelectedIndexChanged, Sub() ShowContact()
+        Return layout
+    End Function
+
+    ''' <summary>
+    ''' Reads the address book again, in name order, and chooses the contact of the given id, or
+    ''' with 0 the one added last.
+    ''' </summary>
+    Private Sub LoadContacts(selectId As Long)
+        shownContacts = store.Contacts()
+        If selectId = 0 AndAlso shownContacts.Count > 0 Then selectId = shownContacts.Max(Function(c) c.Id)
+        lstContacts.Items.Clear()
+        For Each c In shownContacts
+            lstContacts.Items.Add(If(c.Role = "", c.Name, $"{c.Name} ({c.Role})"))
+        Next
+        lstContacts.SelectedIndex = shownContacts.FindIndex(Function(c) c.Id = selectId)
+        ShowContact()
+    End Sub
+
+    ''' <summary>
+    ''' Shows the chosen contact, or empty fields for a new one.
+    ''' </summary>
+    Private Sub ShowContact()
+        Dim c = If(lstContacts.SelectedIndex < 0, New ContactRecord(), shownContacts(lstContacts.SelectedIndex))
+        editedContactId = c.Id
+        txtContactName.Text = c.Name
+        txtContactRole.Text = c.Role
+        txtContactPhone.Text = c.Phone
+        txtContactEmail.Text = c.Email
+        txtContactNotes.Text = c.Notes
+    End Sub
+
+    Private Sub NewContact()
+        lstContacts.ClearSelected()
+        ShowContact()
+    End Sub
+
+    Private Sub SaveContact()
+        store.SaveContact(New ContactRecord With {.Id = editedContactId, .Name = txtContactName.Text, .Role = txtContactRole.Text,
+                                                  .Phone = txtContactPhone.Text, .Email = txtContactEmail.Text, .Notes = txtContactNotes.Text})
+        LoadContacts(editedContactId)
+    End Sub
+
+    Private Sub DeleteContact()
+        If editedContactId = 0 OrElse Not Confirm("Supprimer ce contact ?", "Delete this contact?") Then Return
+        store.DeleteContact(editedContactId)
+        LoadContacts(0)
+    End Sub
+
+    ' ---- Backup ----
+
+    Private Sub Backup()
+        Using dialog As New SaveFileDialog With {.DefaultExt = "zip", .Filter = Tr("Archive ZIP", "ZIP archive") & " (*.zip)|*.zip",
+                                                 .FileName = $"ReflexeMaisonPro_{DateTime.Now:yyyy-MM-dd}.zip"}
+            If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
+            Attempt(Sub()
+                        store.BackupToZip(dialog.FileName)
+                        MessageBox.Show(Me, Tr("Sauvegarde enregistrée :", "Backup saved:") & Environment.NewLine & dialog.FileName, Text)
+                    End Sub)
         End Using
     End Sub
 End Class
