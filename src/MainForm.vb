@@ -128,6 +128,18 @@ Public Class MainForm
         Return t
     End Function
 
+    ''' <summary>
+    ''' A list on the left and what is chosen in it on the right.
+    ''' </summary>
+    Private Function ListAndDetail(list As Control, detail As Control) As TableLayoutPanel
+        Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2}
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 28))
+        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 72))
+        layout.Controls.Add(list, 0, 0)
+        layout.Controls.Add(detail, 1, 0)
+        Return layout
+    End Function
+
     Private Function Page(fr As String, en As String, content As Control) As TabPage
         Dim p = Localized(New TabPage With {.Padding = New Padding(6)}, fr, en)
         p.Controls.Add(content)
@@ -305,14 +317,8 @@ Public Class MainForm
         AddHandler cboKind.SelectedIndexChanged, Sub() ShowLetter()
         casePanel = Stack(caseTabs, Buttons(Btn("Enregistrer", "Save", AddressOf SaveCase),
                                             Btn("Supprimer le dossier", "Delete the case", AddressOf DeleteCase), lblUpdated))
-
-        Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2}
-        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 28))
-        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 72))
-        layout.Controls.Add(lstCases, 0, 0)
-        layout.Controls.Add(casePanel, 1, 0)
         AddHandler lstCases.SelectedIndexChanged, Sub() ShowCase()
-        Return layout
+        Return ListAndDetail(lstCases, casePanel)
     End Function
 
     Private Function SelectedCase() As CaseRecord
@@ -501,15 +507,10 @@ Public Class MainForm
         AddRow(details, "Téléphone", "Phone", txtContactPhone)
         AddRow(details, "Courriel", "Email", txtContactEmail)
         AddRow(details, "Notes", "Notes", txtContactNotes, grows:=True)
-        Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2}
-        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 28))
-        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 72))
-        layout.Controls.Add(lstContacts, 0, 0)
-        layout.Controls.Add(Stack(details, Buttons(Btn("Nouveau", "New", AddressOf NewContact),
-                                                  Btn("Enregistrer", "Save", AddressOf SaveContact),
-                                                  Btn("Supprimer", "Delete", AddressOf DeleteContact))), 1, 0)
         AddHandler lstContacts.SelectedIndexChanged, Sub() ShowContact()
-        Return layout
+        Return ListAndDetail(lstContacts, Stack(details, Buttons(Btn("Nouveau", "New", AddressOf NewContact),
+                                                                 Btn("Enregistrer", "Save", AddressOf SaveContact),
+                                                                 Btn("Supprimer", "Delete", AddressOf DeleteContact))))
     End Function
 
     ''' <summary>
