@@ -63,12 +63,13 @@ Public NotInheritable Class LetterPrint
         End Sub
 
         ''' <summary>
-        ''' Resetting here makes a rerun of the same document start again at page 0 with a fresh
-        ''' layout, instead of indexing past the end of the old one.
+        ''' Resetting here makes a rerun of the same document start again at its first page (the
+        ''' first of the range chosen in the print dialog, if any) with a fresh layout, instead of
+        ''' indexing past the end of the old one.
         ''' </summary>
         Private Sub BeforePrint(sender As Object, e As PrintEventArgs)
             pages = Nothing
-            pageNumber = 0
+            pageNumber = If(Document.PrinterSettings.PrintRange = PrintRange.SomePages, Math.Max(Document.PrinterSettings.FromPage - 1, 0), 0)
         End Sub
 
         Private Function FontFor(style As String) As Font
@@ -190,6 +191,11 @@ Public NotInheritable Class LetterPrint
             ' is measured on the output device. Every later page reuses that layout, which also
             ' fixes the page total shown in the footer.
             If pages Is Nothing Then pages = BuildPages(g, e.MarginBounds)
+            ' A range that starts after the last page has nothing to print.
+            If pageNumber >= pages.Count Then
+                e.Cancel = True
+                Return
+            End If
             Dim bounds = e.MarginBounds
             Using cobaltBrush As New SolidBrush(cobalt), inkBrush As New SolidBrush(ink), mutedBrush As New SolidBrush(muted),
                   pen As New Pen(Color.FromArgb(181, 207, 231), 1)
@@ -213,7 +219,8 @@ Public NotInheritable Class LetterPrint
                 g.DrawString(foot, footerFont, mutedBrush, bounds.Right - g.MeasureString(foot, footerFont).Width, bounds.Bottom + 34.0F)
             End Using
             pageNumber += 1
-            e.HasMorePages = pageNumber < pages.Count
+            Dim lastPage = If(Document.PrinterSettings.PrintRange = PrintRange.SomePages, Math.Min(Document.PrinterSettings.ToPage, pages.Count), pages.Count)
+            e.HasMorePages = pageNumber < lastPage
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

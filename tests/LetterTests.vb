@@ -1,3 +1,4 @@
+Imports System.Drawing.Printing
 Imports System.IO.Compression
 
 Public Class LetterTests
@@ -122,5 +123,32 @@ Public Class LetterTests
 
         Assert.Throws(Of ArgumentException)(Sub() PdfLetterExport.Save(Path.Combine(folder, "vide.pdf"), "  " & vbCrLf))
         Assert.False(File.Exists(Path.Combine(folder, "vide.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub PrintKeepsToThePageRangeChosenInTheDialog()
+        Dim letter = String.Join(Environment.NewLine, Enumerable.Range(1, 120).Select(Function(n) $"Ligne {n}"))
+        Dim job = Activator.CreateInstance(GetType(LetterPrint).GetNestedType("Job", Reflection.BindingFlags.NonPublic), letter, "fr")
+        Dim document As PrintDocument = job.Document
+        Dim handler = Function(name As String) job.GetType().GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        ' Runs the document's events as PrintDocument.Print does, on a bitmap since no printer is installed here.
+        Dim printedPages = Function()
+                               Dim count = 0, page As PrintPageEventArgs
+                               handler("BeforePrint").Invoke(job, {document, New PrintEventArgs()})
+                               Do
+                                   page = New PrintPageEventArgs(Drawing.Graphics.FromImage(New Drawing.Bitmap(827, 1169)),
+                                       New Drawing.Rectangle(98, 118, 631, 953), New Drawing.Rectangle(0, 0, 827, 1169), Nothing)
+                                   handler("PrintPage").Invoke(job, {document, page})
+                                   count += 1
+                               Loop While page.HasMorePages
+                               Return count
+                           End Function
+        Assert.True(printedPages() >= 3)
+        document.PrinterSettings.PrintRange = PrintRange.SomePages
+        document.PrinterSettings.FromPage = 2
+        document.PrinterSettings.ToPage = 2
+        Assert.Equal(1, printedPages())
+        Assert.Equal(2, job.GetType().GetField("pageNumber", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(job))
+        job.Dispose()
     End Sub
 End Class
