@@ -7,7 +7,7 @@ Public NotInheritable Class PdfLetterExport
     Private Shared ReadOnly textColor As XColor = XColor.FromArgb(23, 42, 72)
     Private Shared ReadOnly blue As XColor = XColor.FromArgb(7, 113, 202)
     Private Shared ReadOnly grey As XColor = XColor.FromArgb(96, 107, 120)
-    Private Shared ReadOnly lineColor As XColor = XColor.FromArgb(210, 225, 239)
+    Private Shared ReadOnly ruleColor As XColor = XColor.FromArgb(210, 225, 239)
 
     Private Sub New()
     End Sub
@@ -72,8 +72,6 @@ Public NotInheritable Class PdfLetterExport
                     Dim gapBefore = 0.0
                     Dim gapAfter = 4.0
                     Dim firstIndent = 0.0
-                    ' This shadows the shared rule colour. The header and footer still use the
-                    ' shared value.
                     Dim lineColor As XColor = textColor
 
                     Select Case style
@@ -175,14 +173,14 @@ Public NotInheritable Class PdfLetterExport
     Private Shared Sub DrawPageHeader(gfx As XGraphics, pageWidth As Double, english As Boolean, font As XFont)
         Dim text = If(english, "CORRESPONDENCE", "CORRESPONDANCE")
         gfx.DrawString(text, font, New XSolidBrush(blue), New XRect(68, 40, pageWidth - 136, 18), XStringFormats.TopLeft)
-        gfx.DrawLine(New XPen(lineColor, 0.8), 68.0, 67.0, pageWidth - 68, 67.0)
+        gfx.DrawLine(New XPen(ruleColor, 0.8), 68.0, 67.0, pageWidth - 68, 67.0)
     End Sub
 
     Private Shared Sub DrawPageFooter(gfx As XGraphics, pageWidth As Double, pageHeight As Double, font As XFont, number As Integer, total As Integer, english As Boolean)
         Dim left = 68.0
         Dim right = pageWidth - 68.0
         Dim y = pageHeight - 63.0
-        gfx.DrawLine(New XPen(lineColor, 0.8), left, y, right, y)
+        gfx.DrawLine(New XPen(ruleColor, 0.8), left, y, right, y)
         gfx.DrawString(If(english, "LETTER", "COURRIER"), font, New XSolidBrush(grey), New XRect(left, y + 9, right - left, 19), XStringFormats.TopLeft)
         Dim pageText = If(english, "Page " & number.ToString() & " of " & total.ToString(), "Page " & number.ToString() & " sur " & total.ToString())
         Dim w = gfx.MeasureString(pageText, font).Width
