@@ -209,7 +209,7 @@ Public NotInheritable Class LetterPrint
                         Dim width = g.MeasureString(line.Text, font).Width
                         ' A date is right-aligned, but if it is wider than the margins it starts
                         ' at the left margin.
-                        x = Math.Max(CSng(bounds.Left), bounds.Right - width)
+                        x = Math.Max(bounds.Left, bounds.Right - width)
                     End If
                     g.DrawString(line.Text, font, brush, x, line.Y)
                 Next
